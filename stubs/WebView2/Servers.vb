@@ -10,6 +10,8 @@ Imports Newtonsoft.Json.Linq
 
 Friend Module Servers
 
+    Private ReadOnly TileFont As New Font(FontFamily.GenericSansSerif, 16)
+
     ''' <summary>
     ''' Gives the content type and body that answer url, or Nothing where it is offline.
     ''' </summary>
@@ -39,14 +41,8 @@ Friend Module Servers
         Dim wanted As String = Path.Combine(packageFolder, filePath)
         If Not File.Exists(wanted) OrElse CStr(JObject.Parse(File.ReadAllText(Path.Combine(packageFolder, "package.json")))("version")) <> version Then Return Nothing
 
-        Select Case Path.GetExtension(wanted)
-            Case ".js"
-                Return Tuple.Create("application/javascript", File.ReadAllBytes(wanted))
-            Case ".css"
-                Return Tuple.Create("text/css", File.ReadAllBytes(wanted))
-            Case Else
-                Return Tuple.Create("image/png", File.ReadAllBytes(wanted))
-        End Select
+        Dim contentType As String = If(wanted.EndsWith(".js"), "application/javascript", If(wanted.EndsWith(".css"), "text/css", "image/png"))
+        Return Tuple.Create(contentType, File.ReadAllBytes(wanted))
 
     End Function
 
@@ -70,7 +66,7 @@ Friend Module Servers
         Using image As New Bitmap(256, 256), drawing As Graphics = Graphics.FromImage(image), png As New MemoryStream()
             drawing.Clear(background)
             If background.A > 0 Then drawing.DrawRectangle(Pens.Gray, 0, 0, 255, 255)
-            drawing.DrawString(text, New Font(FontFamily.GenericSansSerif, 16), Brushes.DarkBlue, 8, top)
+            drawing.DrawString(text, TileFont, Brushes.DarkBlue, 8, top)
             image.Save(png, ImageFormat.Png)
             Return png.ToArray()
         End Using
