@@ -46,12 +46,13 @@ Namespace Microsoft.Web.WebView2.Core
         Private ReadOnly waiting As New ConcurrentDictionary(Of Integer, TaskCompletionSource(Of JObject))
         Private ReadOnly loadEventFired As Action
         Private lastId As Integer
+        Private navigation As String
 
         Public ReadOnly Property Settings As New CoreWebView2Settings()
 
         ''' <summary>
         ''' Starts chromium, which ends with this process, and attaches to its page. loadEventFired is
-        ''' called, off the form's thread, each time the page's load event fires.
+        ''' called, off the form's thread, when the load event of the newest navigation fires.
         ''' </summary>
         Friend Sub New(environment As CoreWebView2Environment, loadEventFired As Action)
 
@@ -79,11 +80,11 @@ Namespace Microsoft.Web.WebView2.Core
             Loop
             socket.ConnectAsync(New Uri(CStr(page("webSocketDebuggerUrl"))), CancellationToken.None).Wait()
 
-            Dim receiver As New Thread(AddressOf Receive) With {.IsBackground = True}
-            receiver.Start()
+            Receive()
             ' Until Page.enable is answered the new page may still be loading, and a navigation sent
             ' then can fire no load event.
             Send("Page.enable").Wait()
+            Send("Page.setLifecycleEventsEnabled", JObject.FromObject(New With {.enabled = True})).Wait()
             Send("Fetch.enable").Wait()
 
         End Sub
@@ -114,9 +115,9 @@ Namespace Microsoft.Web.WebView2.Core
         End Function
 
         ''' <summary>
-        ''' Runs on its own thread, so the page's requests are answered while the form waits.
+        ''' Runs off the form's thread, so the page's requests are answered while the form waits.
         ''' </summary>
-        Private Sub Receive()
+        Private Async Sub Receive()
 
             Dim buffer(65535) As Byte
 
@@ -125,8 +126,8 @@ Namespace Microsoft.Web.WebView2.Core
                 Dim part As WebSocketReceiveResult
                 Do
                     Try
-                        part = socket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), CancellationToken.None).Result
-                    Catch ex As AggregateException
+                        part = Await socket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), CancellationToken.None)
+                    Catch ex As WebSocketException
                         ' chromium ends with this process, and the socket with it.
                         Return
                     End Try
@@ -140,11 +141,14 @@ Namespace Microsoft.Web.WebView2.Core
                     If message("error") IsNot Nothing Then
                         answer.SetException(New InvalidOperationException(CStr(message("error")("message"))))
                     Else
+                        ' Taken before the next message is read, so that the load event of an earlier
+                        ' page is not counted as this navigation's.
+                        If message("result")("loaderId") IsNot Nothing Then navigation = CStr(message("result")("loaderId"))
                         answer.SetResult(message("result"))
                     End If
                 ElseIf CStr(message("method")) = "Fetch.requestPaused" Then
                     Serve(message("params"))
-                ElseIf CStr(message("method")) = "Page.loadEventFired" Then
+                ElseIf CStr(message("method")) = "Page.lifecycleEvent" AndAlso CStr(message("params")("name")) = "load" AndAlso CStr(message("params")("loaderId")) = navigation Then
                     loadEventFired()
                 End If
             Loop
