@@ -10,7 +10,7 @@ Imports Newtonsoft.Json.Linq
 
 Friend Module Servers
 
-    Private ReadOnly TileFont As New Font(FontFamily.GenericSansSerif, 16)
+    Private ReadOnly tileFont As New Font(FontFamily.GenericSansSerif, 16)
 
     ''' <summary>
     ''' Gives the content type and body that answer url, or Nothing where it is offline.
@@ -66,7 +66,7 @@ Friend Module Servers
         Using image As New Bitmap(256, 256), drawing As Graphics = Graphics.FromImage(image), png As New MemoryStream()
             drawing.Clear(background)
             If background.A > 0 Then drawing.DrawRectangle(Pens.Gray, 0, 0, 255, 255)
-            drawing.DrawString(text, TileFont, Brushes.DarkBlue, 8, top)
+            drawing.DrawString(text, tileFont, Brushes.DarkBlue, 8, top)
             image.Save(png, ImageFormat.Png)
             Return png.ToArray()
         End Using
