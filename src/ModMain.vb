@@ -160,7 +160,7 @@ Module ModMain
         End Select
 
         'Save the map's image
-        Using bmp As Bitmap = New Bitmap(GetWbImage(True))
+        Using capture As Bitmap = GetWbImage(True), bmp As Bitmap = New Bitmap(capture)
             ' Always writes map.jpg in the output folder, replacing the file from the previous
             ' run.
             bmp.Save(gblOutputPath & "\map.jpg", ImageFormat.Jpeg)
@@ -368,7 +368,8 @@ Module ModMain
     End Sub
 
     Private Sub wb_DocumentCompleted(sender As Object, e As WebBrowserDocumentCompletedEventArgs)
-        wbIsBusy = False
+        ' Each frame fires this event; only the main document's completion makes the page ready.
+        If wb.ReadyState = WebBrowserReadyState.Complete Then wbIsBusy = False
     End Sub
 
     Private Sub GenerateRadarMap()
@@ -474,12 +475,13 @@ Module ModMain
     End Function
 
     ''' <summary>
-    ''' The rectangle must lie inside bmp, or Clone throws. The result is a new bitmap, and the one
-    ''' passed in is left as it was.
+    ''' The rectangle must lie inside bmp, or Clone throws and the one passed in is left as it was.
+    ''' Otherwise the result is a new bitmap, and the one passed in is disposed.
     ''' </summary>
     Private Function CropBitmap(ByRef bmp As Bitmap, cropX As Integer, cropY As Integer, cropWidth As Integer, cropHeight As Integer) As Bitmap
         Dim rect As New Rectangle(cropX, cropY, cropWidth, cropHeight)
-        Return bmp.Clone(rect, bmp.PixelFormat)
+        CropBitmap = bmp.Clone(rect, bmp.PixelFormat)
+        bmp.Dispose()
     End Function
 
     Private Sub TerminateApp()

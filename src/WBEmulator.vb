@@ -76,7 +76,8 @@ Module WBEmulator
                 regkey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION")
             End If
 
-            'Make sure the existing key for the current process is set
+            'Set the value for the current process, then make sure it reads back
+            regkey.SetValue(processName, 8000, RegistryValueKind.DWord)
             bFound = Orient(processName, regkey, False)
 
             If bFound = True Then
@@ -157,8 +158,8 @@ Module WBEmulator
     End Function
 
     ''' <summary>
-    ''' Returns True only when the value reads as 8000. A missing value falls back to "8000" and
-    ''' also counts as True.
+    ''' Returns True only when the value reads as 8000. A missing value reads as 0 and counts as
+    ''' False.
     ''' </summary>
     Private Function Orient(keyName As String, regKey As RegistryKey, Optional jdiScanAndRemove As Boolean = True) As Boolean
 
@@ -166,7 +167,7 @@ Module WBEmulator
 
             '' default this to zero and people will get the latest WebBrowser control features
             '' force this to a known browser so I test for something in particular
-            Dim storedValue As Int64 = regKey.GetValue(keyName, "8000")
+            Dim storedValue As Int64 = regKey.GetValue(keyName, 0)
 
             Return IIf(storedValue = 8000, True, False)
         Catch

@@ -57,8 +57,13 @@ Partial Public Class WebBrowser
         If Not wbIsInitialized Then
 
             Dim tempPath As String = Path.Combine(Path.GetTempPath(), "WeatherWatcher")
-            Dim r As CoreWebView2Environment = CoreWebView2Environment.CreateAsync(Nothing, tempPath).Result
-            wb.EnsureCoreWebView2Async(r)
+            ' The environment is created through this thread's message loop, so Wait pumps it
+            ' instead of blocking on the task.
+            Dim r As Task(Of CoreWebView2Environment) = CoreWebView2Environment.CreateAsync(Nothing, tempPath)
+            Do Until r.IsCompleted
+                Wait(10)
+            Loop
+            wb.EnsureCoreWebView2Async(r.Result)
             wbIsInitialized = True
 
         End If
@@ -97,7 +102,7 @@ Partial Public Class WebBrowser
         Dim radarMapHeight As Integer = 600
         Dim radarMapWidth As Integer = 1000
 
-        If gblLatitude.Length = 0 OrElse gblLongitude.Length = 0 Then
+        If Len(gblLatitude) = 0 OrElse Len(gblLongitude) = 0 Then
             End
         End If
 
@@ -221,8 +226,8 @@ Partial Public Class WebBrowser
 
     Private Async Function IsRadarReady() As Task(Of Boolean)
 
-        ' ExecuteScriptAsync returns the result as JSON text, "true" or "false", which converts to
-        ' the Boolean result.
+        ' ExecuteScriptAsync returns the result as JSON text: "true", "false", or "null" when the
+        ' script throws, as it does while the page has no RadarReady.
         Dim rasterImageData As String = CType(Await wb.ExecuteScriptAsync("(function() { 
             
             if (RadarReady.isReady()) {
@@ -232,7 +237,7 @@ Partial Public Class WebBrowser
             return false;
             })();"), String)
 
-        Return rasterImageData
+        Return rasterImageData = "true"
 
     End Function
 
@@ -261,8 +266,10 @@ Partial Public Class WebBrowser
 
         Dim json As String = Await wb.CoreWebView2.CallDevToolsProtocolMethodAsync("Page.captureScreenshot", "{}")
         Dim rasterImageData As JToken = JObject.Parse(json)("data")
-        Dim bitmap As New Bitmap(Base64ToImage(rasterImageData.ToString()))
-        Return bitmap
+        Using decoded As Image = Base64ToImage(rasterImageData.ToString())
+            Dim bitmap As New Bitmap(decoded)
+            Return bitmap
+        End Using
 
     End Function
 
@@ -287,6 +294,7 @@ Partial Public Class WebBrowser
             trimmedImage.Save(gblOutputPath & "\map.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
 
         End Using
+        trimmedImage.Dispose()
 
         wbIsImageGenerated = True
 

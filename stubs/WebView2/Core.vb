@@ -32,10 +32,13 @@ Namespace Microsoft.Web.WebView2.Core
         Friend UserDataFolder As String
 
         ''' <summary>
-        ''' chromium is taken from the PATH, whatever browserExecutableFolder says.
+        ''' chromium is taken from the PATH, whatever browserExecutableFolder says. As in WebView2, the
+        ''' task completes through the calling thread's message loop.
         ''' </summary>
         Public Shared Function CreateAsync(browserExecutableFolder As String, userDataFolder As String) As Task(Of CoreWebView2Environment)
-            Return Task.FromResult(New CoreWebView2Environment With {.UserDataFolder = userDataFolder})
+            Dim created As New TaskCompletionSource(Of CoreWebView2Environment)()
+            SynchronizationContext.Current.Post(Sub(state) created.SetResult(New CoreWebView2Environment With {.UserDataFolder = userDataFolder}), Nothing)
+            Return created.Task
         End Function
 
     End Class
