@@ -29,7 +29,7 @@ Module WBEmulator
             End If
 
             '' test the existing key
-            bFound = Orient(processName, regkey)
+            bFound = IsEmulationValueSet(processName, regkey)
 
             ' If the stored value is something other than 8000, that value is deleted and False is
             ' returned.
@@ -78,7 +78,7 @@ Module WBEmulator
 
             'Set the value for the current process, then make sure it reads back
             regkey.SetValue(processName, 8000, RegistryValueKind.DWord)
-            bFound = Orient(processName, regkey, False)
+            bFound = IsEmulationValueSet(processName, regkey, False)
 
             If bFound = True Then
                 Return True
@@ -161,7 +161,7 @@ Module WBEmulator
     ''' Returns True only when the value reads as 8000. A missing value reads as 0 and counts as
     ''' False.
     ''' </summary>
-    Private Function Orient(keyName As String, regKey As RegistryKey, Optional jdiScanAndRemove As Boolean = True) As Boolean
+    Private Function IsEmulationValueSet(keyName As String, regKey As RegistryKey, Optional scanAndRemove As Boolean = True) As Boolean
 
         Try
 
@@ -169,7 +169,7 @@ Module WBEmulator
             '' force this to a known browser so I test for something in particular
             Dim storedValue As Int64 = regKey.GetValue(keyName, 0)
 
-            Return IIf(storedValue = 8000, True, False)
+            Return storedValue = 8000
         Catch
             ' A value that can't convert to Int64 lands here. Nothing converts to False.
             Return Nothing
