@@ -1,7 +1,6 @@
 Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports System.Threading
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json.Linq
@@ -72,21 +71,19 @@ Partial Public Class WebBrowser
 
     Private Sub ConfigureAppSettings()
 
-        Dim ExePath As String() = Environment.GetCommandLineArgs()
-
-        For Each path As String In ExePath
+        For Each argument As String In Environment.GetCommandLineArgs()
 
             ' The first argument is the exe path, and it is only taken as the output folder if it
             ' contains both folder names.
-            If path.Contains("\Skins\Interface\") AndAlso path.Contains("\Cache\") Then
-                gblOutputPath = path
-            ElseIf path.Contains("MapType") Then
-                gblMapType = path.Replace("MapType", "")
-            ElseIf IsNumeric(path) Then
-                gblMapZoomLevel = path
+            If argument.Contains("\Skins\Interface\") AndAlso argument.Contains("\Cache\") Then
+                gblOutputPath = argument
+            ElseIf argument.Contains("MapType") Then
+                gblMapType = argument.Replace("MapType", "")
+            ElseIf IsNumeric(argument) Then
+                gblMapZoomLevel = argument
             End If
 
-        Next path
+        Next argument
 
         ' The default of "8" and any larger number from the command line both end up as 7.
         If CType(gblMapZoomLevel, Integer) > 7 Then gblMapZoomLevel = "7"
@@ -198,11 +195,11 @@ Partial Public Class WebBrowser
 
     End Function
 
-    Private Sub WebBrowser_NavigationCompleted(sender As Object, e As CoreWebView2NavigationCompletedEventArgs) Handles wb.NavigationCompleted
+    Private Sub wb_NavigationCompleted(sender As Object, e As CoreWebView2NavigationCompletedEventArgs) Handles wb.NavigationCompleted
         wbIsNavigationCompleted = True
     End Sub
 
-    Private Sub WebBrowser_CoreWebView2InitializationCompleted(sender As Object, e As CoreWebView2InitializationCompletedEventArgs) Handles wb.CoreWebView2InitializationCompleted
+    Private Sub wb_CoreWebView2InitializationCompleted(sender As Object, e As CoreWebView2InitializationCompletedEventArgs) Handles wb.CoreWebView2InitializationCompleted
 
         wb.CoreWebView2.Settings.AreDefaultContextMenusEnabled = False
         wb.CoreWebView2.Settings.AreDefaultScriptDialogsEnabled = False
@@ -228,16 +225,16 @@ Partial Public Class WebBrowser
 
         ' ExecuteScriptAsync returns the result as JSON text: "true", "false", or "null" when the
         ' script throws, as it does while the page has no RadarReady.
-        Dim rasterImageData As String = CType(Await wb.ExecuteScriptAsync("(function() { 
+        Dim scriptResult As String = Await wb.ExecuteScriptAsync("(function() { 
             
             if (RadarReady.isReady()) {
                 return true;
             }
                         
             return false;
-            })();"), String)
+            })();")
 
-        Return rasterImageData = "true"
+        Return scriptResult = "true"
 
     End Function
 
@@ -267,8 +264,7 @@ Partial Public Class WebBrowser
         Dim json As String = Await wb.CoreWebView2.CallDevToolsProtocolMethodAsync("Page.captureScreenshot", "{}")
         Dim rasterImageData As JToken = JObject.Parse(json)("data")
         Using decoded As Image = Base64ToImage(rasterImageData.ToString())
-            Dim bitmap As New Bitmap(decoded)
-            Return bitmap
+            Return New Bitmap(decoded)
         End Using
 
     End Function
@@ -291,7 +287,7 @@ Partial Public Class WebBrowser
 
             g.DrawImage(output, New Rectangle(0, 0, trimmedImage.Width, trimmedImage.Height), section, GraphicsUnit.Pixel)
             output.Dispose()
-            trimmedImage.Save(gblOutputPath & "\map.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+            trimmedImage.Save(gblOutputPath & "\map.jpg", ImageFormat.Jpeg)
 
         End Using
         trimmedImage.Dispose()
