@@ -227,7 +227,7 @@ Module ModMain
     ''' The busy wait ends the process after intSecondsToWait seconds. When intSecondsToWait is 0
     ''' there is no time limit on that wait.
     ''' </summary>
-    Private Sub WaitForWebBrowserToLoad(ByVal intSecondsToWait As Integer, bolCheckColor As Boolean)
+    Private Sub WaitForWebBrowserToLoad(ByVal intSecondsToWait As Integer, bolCheckTiles As Boolean)
 
         Dim SingleWaitTime As Date = Now
 
@@ -243,7 +243,7 @@ Module ModMain
         ' Tile check: the loop exits only after 2 unbroken seconds in which every leaflet-tile img
         ' is loaded. Any tile still loading, or no tiles at all, restarts the 2 seconds. Past 20
         ' seconds in total, the process ends.
-        If bolCheckColor = True Then
+        If bolCheckTiles = True Then
 
             Dim MultipleWaitTime As Date = Now
             Dim Start1 As Date = Now
